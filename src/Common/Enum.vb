@@ -1,0 +1,5 @@
+Option Explicit On
+Option Strict On
+Namespace Common
+
+End Namespace
