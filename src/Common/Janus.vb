@@ -18,7 +18,7 @@ Public Module Janus
   ''' <summary>
   ''' Layout files live in a "Layout" folder beside the executable.
   ''' </summary>
-  Private strLayoutPath As String = Path.Combine(Windows.Forms.Application.StartupPath, "Layout")
+  Private strLayoutPath As String = System.IO.Path.Combine(Windows.Forms.Application.StartupPath, "Layout")
 
   Public Property MM_AllowLoadSaveLayout() As Boolean
     Get
@@ -63,7 +63,7 @@ Public Module Janus
 
     Try
       ' FileMode.Create replaces an earlier layout with the same name. Failures give no message.
-      Dim filestream As New FileStream(Path.Combine(strLayoutPath, filestr), FileMode.Create)
+      Dim filestream As New FileStream(System.IO.Path.Combine(strLayoutPath, filestr), FileMode.Create)
 
       gridex1.SaveLayoutFile(filestream)
 
@@ -89,7 +89,7 @@ Public Module Janus
       dirInfo = Nothing
     End Try
 
-    Dim fileInfo As New FileInfo(Path.Combine(strLayoutPath, filestr))
+    Dim fileInfo As New FileInfo(System.IO.Path.Combine(strLayoutPath, filestr))
     ' Without a saved file the grid keeps its current layout.
     If fileInfo.Exists Then
       Try

@@ -540,7 +540,7 @@ Public Class Mydata
                 Catch Sx As SqlException
                     Xex = Sx
                     Throw Xex
-                Catch ex As System.Exception
+                Catch ex
                     EX = ex
                     Throw EX
                 Finally
@@ -587,7 +587,7 @@ Public Class Mydata
                     Return False
                 Catch sx As AsaException
                     Throw sx
-                Catch ex As System.Exception
+                Catch ex
                     Throw ex
                 Finally
 
