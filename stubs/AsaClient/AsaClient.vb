@@ -186,11 +186,6 @@ Namespace iAnywhere.Data.AsaClient
                 Return _parameters
             End Get
         End Property
-        Public Shadows ReadOnly Property Parameters As AsaParameterCollection
-            Get
-                Return _parameters
-            End Get
-        End Property
 
         Public Overrides Sub Cancel()
         End Sub

@@ -1,16 +1,189 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>
+''' Jobs D1 to D12 through Mydata as a caller uses it, on each kind of database.
+''' </summary>
 Public Class MydataTests
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D1_constructors_take_the_defaults_and_connect(ByVal kind As Enm_Db)
+        Dim cs As String = Db.ConnectionString(kind)
+        Mydata.M_DefaultAdocon = kind
+        Mydata.M_DefaultConnectionString = cs
+        Assert.Equal(kind, Mydata.M_DefaultAdocon)
+        For Each m As Mydata In {New Mydata(), New Mydata(New DataSet), New Mydata(kind), New Mydata(kind, cs)}
+            Assert.Equal(kind, m.AdoCon)
+            Assert.Equal(ConnectionState.Closed, m.State)
+            m.IConnection.Open()
+            Assert.Equal(ConnectionState.Open, m.State)
+            m.IConnection.Close()
+        Next
+    End Sub
+
     <Theory, InlineData(Enm_Db.Sybase)>
     Public Sub D2_GetDataset_numbers_rows_in_P_ID(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
         m.CreateAdapter("select id, name from emp order by id", "Emp")
         m.GetDataset(ds, "emp", True)
+        m.GetDataset(ds, "emp", True)
         Assert.Equal({1L, 2L, 3L}, ds.Tables("emp").Rows.Cast(Of DataRow).Select(Function(r) CLng(r("P_ID"))).ToArray())
         Assert.Equal("bob", ds.Tables("emp").Rows(1)("name"))
         Assert.True(m.ContainsKey("EMP"))
         Assert.Equal("select id, name from emp order by id", m.SelectCommandText("emp"))
         Assert.NotNull(m.IAdapter("emp"))
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D3_GetDataset_by_sql_keeps_no_adapter(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        Assert.Equal("ann,bob,cid", Db.Names(m))
+        Assert.False(m.ContainsKey("check"))
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D4_GetSchema_gives_key_and_types_without_rows(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        Dim ds As New DataSet
+        m.GetSchema(ds, "emp", "select id, name from emp")
+        Dim t As DataTable = ds.Tables("emp")
+        Assert.Equal(0, t.Rows.Count)
+        Assert.Equal("id", t.PrimaryKey.Single().ColumnName)
+        Assert.Equal(GetType(String), t.Columns("name").DataType)
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D5_parameters_select_then_change(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        Assert.Equal("select * from emp where id > @p1 and name <> @p2", m.sqlStrFormat("select * from emp where id > ? and name <> ?"))
+        Dim ds As New DataSet
+        m.CreateAdapter("select name from emp where id >= ? order by id", "byid")
+        m.AddParameter("byid", "@p1", "I", 2)
+        m.GetDataset(ds, "byid", False)
+        Assert.Equal(2, ds.Tables("byid").Rows.Count)
+        m.EditParameter("byid", "@p1", "I", 3)
+        m.GetDataset(ds, "byid", False)
+        Assert.Equal("cid", ds.Tables("byid").Rows.Cast(Of DataRow).Single()("name"))
+        Assert.Equal(3, CType(m("BYID")("@p1"), IDataParameter).Value)
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D6_Update_writes_identities_back_then_updates_and_deletes(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        Dim ds As New DataSet
+        m.GetDataset(ds, "emp", False, "select id, name from emp")
+        Dim t As DataTable = ds.Tables("emp")
+        Dim dan As DataRow = t.Rows.Add(Nothing, "dan")
+        Dim eve As DataRow = t.Rows.Add(Nothing, "eve")
+        m.Update(ds, "emp", False, t.Columns("id"))
+        Assert.Equal(4L, dan("id"))
+        Assert.Equal(5L, eve("id"))
+        Assert.Equal(ConnectionState.Closed, m.State)
+        dan("name") = "dee"
+        t.Rows(0).Delete()
+        m.Update(ds, "emp", False)
+        Assert.False(ds.HasChanges())
+        Assert.Equal("bob,cid,dee,eve", Db.Names(m))
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D7_rollback_drops_and_commit_keeps(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        Dim ds As New DataSet
+        m.GetDataset(ds, "emp", False, "select id, name from emp")
+        m.CreateAdapter("update emp set name = 'bo' where id = 2", "rename")
+        m.CreateAdapter("select count(*) from emp", "count")
+        m.BeginTransaction()
+        ds.Tables("emp").Rows.Add(Nothing, "dan")
+        m.Update(ds, "emp", True)
+        Assert.Equal("4", m.ExecuteScalar("count", True))
+        m.Rollback()
+        m.BeginTransaction()
+        ds.Tables("emp").Rows(3)("name") = "eve"
+        m.Update(ds, "emp", True)
+        m.ExecuteNonQuery("rename", True)
+        m.Commit()
+        Assert.Equal("ann,bo,cid,eve", Db.Names(m))
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D8_statements_and_one_value(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        Assert.Equal(1, m.ExecuteNonQuery("update emp set name = 'al' where id = 1"))
+        m.CreateAdapter("delete from emp where id = 3", "drop3")
+        m.ExecuteNonQuery("drop3", False)
+        m.CreateAdapter("select name from emp where id = 1", "first")
+        Assert.Equal("al", m.ExecuteScalar("first"))
+        m.CreateAdapter("select photo from emp where id = 1", "nopic")
+        Assert.Null(m.ExecuteScalar("nopic"))
+        Assert.Equal("al,bob", Db.Names(m))
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D9_GetSelectNoPic_leaves_the_picture_out(ByVal kind As Enm_Db)
+        Assert.Equal("emp.id,emp.name", Db.WithEmp(kind).GetSelectNoPic("emp"))
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D10_GetDbDate_reads_the_server_clock(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        Assert.InRange(m.GetDbDate(), Now.AddDays(-1), Now.AddDays(1))
+        Assert.Equal(ConnectionState.Closed, m.State)
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D11_AddRow_and_CopyRow(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        Dim ds As New DataSet
+        m.GetDataset(ds, "emp", False, "select id, name from emp order by id")
+        Dim t As DataTable = ds.Tables("emp")
+        Dim other As DataTable = t.Clone()
+        m.AddRow(t.Rows(1), other)
+        Assert.Equal("bob", other.Rows(0)("name"))
+        Assert.Equal(DataRowState.Added, other.Rows(0).RowState)
+        Dim copy As DataRow = m.CopyRow(t.Rows(2))
+        Assert.Equal(DataRowState.Detached, copy.RowState)
+        Assert.Equal("cid", copy("name"))
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub D12_OrmData_fills_and_saves_in_a_transaction(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        Dim ds As New DataSet
+        m.Dataset = ds
+        m.CreateAdapter("select id, name from emp where id < ?", "emp")
+        Dim orm As OrmData = m.Item("emp")
+        orm.IParameters.Add("@p1", DbType.Int32, 3)
+        Assert.Equal(DbType.Int32, orm.IParameters("@P1").ORMType)
+        Assert.Equal(3, orm.IParameters(0).Value)
+        orm.Fill()
+        Assert.Equal(2, ds.Tables("emp").Rows.Count)
+
+        Dim events As New List(Of OrmEventArgs)
+        AddHandler m.m_OnRowUpdated, Sub(sender, e) events.Add(e)
+        Dim cn As IDbConnection = m.IConnection
+        cn.Open()
+        Dim tr As New OrmTransection(cn, cn.BeginTransaction())
+        ds.Tables("emp").Rows.Add(Nothing, "dan")
+        ds.Tables("emp").Rows(0)("name") = "al"
+        Assert.False(orm.Update(tr))
+        tr.Transaction.Commit()
+        tr.Close()
+        Assert.Null(tr.Connnection)
+        Assert.Equal({StatementType.Update, StatementType.Insert}, events.Select(Function(e) e.m_StatementType).ToArray())
+        Assert.Equal("4", events(1).m_NewID)
+        Assert.Equal("al,bob,cid,dan", Db.Names(m))
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase)>
+    Public Sub Errors_reach_the_caller(ByVal kind As Enm_Db)
+        Assert.ThrowsAny(Of Exception)(Sub() Mydata.M_DefaultConnectionString = " ")
+        Dim m As Mydata = Db.WithEmp(kind)
+        Assert.Throws(Of Exception)(Sub() m.ExecuteNonQuery(""))
+        m.CreateAdapter("select id from emp", "emp")
+        m.CreateAdapter("select id from emp", "EMP")
+        Assert.Throws(Of Exception)(Sub() m.CreateAdapter("select name from emp", "emp"))
+        Dim ex As Exception = Assert.ThrowsAny(Of Common.DbException)(Sub() m.ExecuteNonQuery("insert into nosuch values (1)"))
+        Assert.Contains("nosuch", ex.Message)
+        Assert.Equal(If(kind = Enm_Db.Sybase, "AsaException", "SqlException"), ex.GetType().Name)
     End Sub
 End Class
