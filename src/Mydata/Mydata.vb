@@ -170,8 +170,8 @@ Public Class Mydata
         ParamName = ParamName.ToLower
         Select Case _adoCon
             Case Enm_Db.SqlServer
-                DaList(tbName).SelectCommand.Parameters(ParamName).SqlDbType = CType(GetDataType(Ftype), SqlDbType)
-                DaList(tbName).SelectCommand.Parameters(ParamName).value = Value
+                DaList(tbName).SelectCommand.Parameters.Item(ParamName).SqlDbType = CType(GetDataType(Ftype), SqlDbType)
+                DaList(tbName).SelectCommand.Parameters.Item(ParamName).value = Value
             Case Enm_Db.Sybase
                 DaList(tbName).SelectCommand.Parameters(ParamName).AsaDbType = CType(GetDataType(Ftype), Global.iAnywhere.Data.AsaClient.AsaDbType)
                 DaList(tbName).SelectCommand.Parameters(ParamName).value = Value

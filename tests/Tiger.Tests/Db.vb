@@ -1,10 +1,12 @@
 ''' <summary>
-''' A fresh SQLite file behind each kind of database, and a Mydata pointed at it as a caller does.
+''' A fresh SQLite file behind each kind of database (for SQL Server, the stand-in listening on a free port), and a Mydata pointed at it as a caller does.
 ''' </summary>
 Friend Module Db
     Friend Function ConnectionString(ByVal kind As Enm_Db) As String
         Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "tiger" & Guid.NewGuid().ToString("N") & ".db")
-        Return "Data Source=" & file
+        If kind = Enm_Db.Sybase Then Return "Data Source=" & file
+        Dim port As Integer = New TdsServer.Server(file).Start(0)
+        Return "Data Source=127.0.0.1," & port & ";User ID=sa;Password=sa"
     End Function
 
     ''' <summary>

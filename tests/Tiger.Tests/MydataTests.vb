@@ -4,7 +4,7 @@
 ''' Jobs D1 to D12 through Mydata as a caller uses it, on each kind of database.
 ''' </summary>
 Public Class MydataTests
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D1_constructors_take_the_defaults_and_connect(ByVal kind As Enm_Db)
         Dim cs As String = Db.ConnectionString(kind)
         Mydata.M_DefaultAdocon = kind
@@ -19,7 +19,7 @@ Public Class MydataTests
         Next
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D2_GetDataset_numbers_rows_in_P_ID(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
@@ -33,14 +33,14 @@ Public Class MydataTests
         Assert.NotNull(m.IAdapter("emp"))
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D3_GetDataset_by_sql_keeps_no_adapter(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Assert.Equal("ann,bob,cid", Db.Names(m))
         Assert.False(m.ContainsKey("check"))
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D4_GetSchema_gives_key_and_types_without_rows(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
@@ -51,7 +51,7 @@ Public Class MydataTests
         Assert.Equal(GetType(String), t.Columns("name").DataType)
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D5_parameters_select_then_change(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Assert.Equal("select * from emp where id > @p1 and name <> @p2", m.sqlStrFormat("select * from emp where id > ? and name <> ?"))
@@ -66,7 +66,7 @@ Public Class MydataTests
         Assert.Equal(3, CType(m("BYID")("@p1"), IDataParameter).Value)
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D6_Update_writes_identities_back_then_updates_and_deletes(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
@@ -85,7 +85,7 @@ Public Class MydataTests
         Assert.Equal("bob,cid,dee,eve", Db.Names(m))
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D7_rollback_drops_and_commit_keeps(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
@@ -105,7 +105,7 @@ Public Class MydataTests
         Assert.Equal("ann,bo,cid,eve", Db.Names(m))
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D8_statements_and_one_value(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Assert.Equal(1, m.ExecuteNonQuery("update emp set name = 'al' where id = 1"))
@@ -118,19 +118,19 @@ Public Class MydataTests
         Assert.Equal("al,bob", Db.Names(m))
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D9_GetSelectNoPic_leaves_the_picture_out(ByVal kind As Enm_Db)
         Assert.Equal("emp.id,emp.name", Db.WithEmp(kind).GetSelectNoPic("emp"))
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D10_GetDbDate_reads_the_server_clock(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Assert.InRange(m.GetDbDate(), Now.AddDays(-1), Now.AddDays(1))
         Assert.Equal(ConnectionState.Closed, m.State)
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D11_AddRow_and_CopyRow(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
@@ -145,7 +145,7 @@ Public Class MydataTests
         Assert.Equal("cid", copy("name"))
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub D12_OrmData_fills_and_saves_in_a_transaction(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
@@ -174,7 +174,7 @@ Public Class MydataTests
         Assert.Equal("al,bob,cid,dan", Db.Names(m))
     End Sub
 
-    <Theory, InlineData(Enm_Db.Sybase)>
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
     Public Sub Errors_reach_the_caller(ByVal kind As Enm_Db)
         Assert.ThrowsAny(Of Exception)(Sub() Mydata.M_DefaultConnectionString = " ")
         Dim m As Mydata = Db.WithEmp(kind)
@@ -185,5 +185,40 @@ Public Class MydataTests
         Dim ex As Exception = Assert.ThrowsAny(Of Common.DbException)(Sub() m.ExecuteNonQuery("insert into nosuch values (1)"))
         Assert.Contains("nosuch", ex.Message)
         Assert.Equal(If(kind = Enm_Db.Sybase, "AsaException", "SqlException"), ex.GetType().Name)
+    End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
+    Public Sub D5_D6_D12_each_type_of_value_goes_in_and_comes_back(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        m.ExecuteNonQuery("create table kinds (id integer primary key autoincrement, d datetime, n decimal(10,2), b bit, f float, t text, pic image)")
+        Dim ds As New DataSet
+        m.GetDataset(ds, "kinds", False, "select * from kinds")
+        Dim pic As Byte() = Enumerable.Range(0, 20000).Select(Function(i) CByte(i * 7 Mod 256)).ToArray()
+        ds.Tables("kinds").Rows.Add(Nothing, #2/3/2020 4:05:06 AM#, 12.34D, True, 1.5, "long text", pic)
+        m.Update(ds, "kinds", False)
+
+        m.CreateAdapter("select count(*) from kinds where d = ? and n = ? and b = ? and t = ? and t = ? and t = ? and t = ? and pic = ? and id = ? and ? is null", "match")
+        Dim values As Object() = {#2/3/2020 4:05:06 AM#, 12.34D, True, "long text", "long text", "long text", "long text", pic, 1, DBNull.Value}
+        Dim codes As String() = {"D", "NM", "B", "C", "NV", "T", "NT", "IM", "I", "C"}
+        For i As Integer = 0 To codes.Length - 1
+            m.AddParameter("match", "@p" & (i + 1), codes(i), values(i))
+        Next
+        Assert.Equal("1", m.ExecuteScalar("match"))
+
+        m.Dataset = ds
+        m.CreateAdapter("select * from kinds where ? = 7 and ? = 300 and ? = 5000000000 and ? = 2.5 and f = ? and n = ? and d = ? and b = ? and t = ? and t = ? and pic = ?", "orm")
+        Dim parameters As OrmParameters = m.Item("orm").IParameters
+        Dim types As DbType() = {DbType.Byte, DbType.Int16, DbType.Int64, DbType.Single, DbType.Double, DbType.Decimal, DbType.DateTime, DbType.Boolean, DbType.String, DbType.StringFixedLength, DbType.Binary}
+        values = {CByte(7), 300S, 5000000000L, 2.5F, 1.5, 12.34D, #2/3/2020 4:05:06 AM#, True, "long text", "long text", pic}
+        For i As Integer = 0 To types.Length - 1
+            parameters.Add("@p" & (i + 1), types(i), values(i))
+            Assert.Equal(types(i), parameters(i).ORMType)
+        Next
+        m.Item("orm").Fill()
+        Dim back As DataRow = ds.Tables("orm").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(pic, CType(back("pic"), Byte()))
+        Assert.Equal(12.34D, CDec(back("n")))
+        Assert.Equal(#2/3/2020 4:05:06 AM#, CDate(back("d")))
+        Assert.True(CBool(back("b")))
     End Sub
 End Class
