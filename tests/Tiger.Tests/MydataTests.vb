@@ -221,4 +221,29 @@ Public Class MydataTests
         Assert.Equal(#2/3/2020 4:05:06 AM#, CDate(back("d")))
         Assert.True(CBool(back("b")))
     End Sub
+
+    <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
+    Public Sub D12_OrmData_saves_through_other_sql_and_needs_an_open_transaction(ByVal kind As Enm_Db)
+        Dim m As Mydata = Db.WithEmp(kind)
+        Dim ds As New DataSet
+        m.Dataset = ds
+        m.CreateAdapter("select name from emp", "emp")
+        Dim orm As OrmData = m.Item("emp")
+        orm.Fill()
+        Dim ids As New List(Of String)
+        AddHandler m.m_OnRowUpdated, Sub(sender, e) ids.Add(e.m_NewID)
+        Dim cn As IDbConnection = m.IConnection
+        cn.Open()
+        Dim tr As New OrmTransection(cn, cn.BeginTransaction())
+        ds.Tables("emp").Rows.Add("dan")
+        Assert.False(orm.Update(ds, "EMP", tr, "select id, name from emp"))
+        tr.Transaction.Commit()
+        Assert.Equal({"4"}, ids.ToArray())
+
+        tr = New OrmTransection(cn, cn.BeginTransaction())
+        cn.Close()
+        ds.Tables("emp").Rows.Add("eve")
+        Assert.True(orm.Update(tr))
+        Assert.Equal("ann,bob,cid,dan", Db.Names(m))
+    End Sub
 End Class
