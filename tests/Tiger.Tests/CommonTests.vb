@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' Jobs C1 to C14 as a caller's Windows Forms program runs them.
 ''' </summary>
