@@ -258,7 +258,7 @@ Public Class CommonTests
         Dim values As New SortedList From {{"Server", "  db1 "}, {"User", "sa"}}
         Assert.True(Registy.SetRegisty(values, keyPath))
         Dim stored As Object = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(keyPath).GetValue("User")
-        Assert.NotEqual("sa", stored)
+        Assert.NotEqual("sa", CStr(stored), StringComparer.Ordinal)
         Dim back As SortedList = Registy.GetRegisty(New SortedList From {{"Server", ""}, {"User", ""}, {"Port", ""}}, keyPath)
         Assert.Equal("db1", back("Server"))
         Assert.Equal("sa", back("User"))
