@@ -314,7 +314,7 @@ Friend Class Session
         Dim doneToken As Integer = If(inProcedure, DoneInProc, Done)
         Dim command As New SqliteCommand(Regex.Replace(sql, "@@identity", "last_insert_rowid()", RegexOptions.IgnoreCase), _db, _transaction)
         For Each value As KeyValuePair(Of String, Object) In values
-            If sql.IndexOf(value.Key, StringComparison.OrdinalIgnoreCase) >= 0 Then command.Parameters.Add(New SqliteParameter(value.Key, value.Value))
+            command.Parameters.Add(New SqliteParameter(value.Key, value.Value))
         Next
         Dim behavior As CommandBehavior = If(_formatOnly, CommandBehavior.SchemaOnly, CommandBehavior.Default) Or If(_browse, CommandBehavior.KeyInfo, CommandBehavior.Default)
         Using reader As SqliteDataReader = command.ExecuteReader(behavior)
@@ -384,11 +384,11 @@ Friend Class Session
     End Function
 
     Private Shared Function Flag(ByVal column As DataRow, ByVal name As String) As Boolean
-        Return column.Table.Columns.Contains(name) AndAlso TypeOf column(name) Is Boolean AndAlso CBool(column(name))
+        Return TypeOf column(name) Is Boolean AndAlso CBool(column(name))
     End Function
 
     Private Shared Function Text(ByVal column As DataRow, ByVal name As String, ByVal otherwise As String) As String
-        If column.Table.Columns.Contains(name) AndAlso TypeOf column(name) Is String AndAlso CStr(column(name)) <> "" Then Return CStr(column(name))
+        If TypeOf column(name) Is String AndAlso CStr(column(name)) <> "" Then Return CStr(column(name))
         Return otherwise
     End Function
 

@@ -141,18 +141,15 @@ Friend Class TdsReader
     Public Function Value() As Object
         Dim type As Integer = [Byte]()
         Select Case type
-            Case &H26, &H68, &H6D, &H6F, &H24 ' INTN, BITN, FLTN, DATETIMN, GUID
+            Case &H26, &H68, &H6D, &H6F ' INTN, BITN, FLTN, DATETIMN
                 [Byte]()
                 Dim length As Integer = [Byte]()
                 If length = 0 Then Return DBNull.Value
                 Dim b As Byte() = Bytes(length)
                 Select Case type
                     Case &H68 : Return b(0) <> 0
-                    Case &H24 : Return New Guid(b)
                     Case &H6D : Return If(length = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
-                    Case &H6F
-                        If length = 4 Then Return #1/1/1900#.AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
-                        Return #1/1/1900#.AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3))
+                    Case &H6F : Return #1/1/1900#.AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3))
                     Case Else
                         Return If(length = 1, CLng(b(0)), If(length = 2, BitConverter.ToInt16(b, 0), If(length = 4, BitConverter.ToInt32(b, 0), BitConverter.ToInt64(b, 0))))
                 End Select
@@ -165,9 +162,9 @@ Friend Class TdsReader
                 Dim positive As Boolean = [Byte]() = 1
                 Dim magnitude As Decimal = CDec(New BigInteger(Bytes(length - 1).Concat({CByte(0)}).ToArray())) / CDec(10 ^ scale)
                 Return If(positive, magnitude, -magnitude)
-            Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD ' (N)VARCHAR, (N)CHAR, VARBINARY, BINARY
+            Case &HA7, &HE7, &HA5 ' VARCHAR, NVARCHAR, VARBINARY
                 Dim maxLength As Integer = [UShort]()
-                If type <> &HA5 AndAlso type <> &HAD Then Bytes(5)
+                If type <> &HA5 Then Bytes(5)
                 Dim b As Byte()
                 If maxLength = &HFFFF Then
                     b = Plp()
@@ -203,8 +200,8 @@ Friend Class TdsReader
     Private Shared Function Decode(ByVal type As Integer, ByVal b As Byte()) As Object
         If b Is Nothing Then Return DBNull.Value
         Select Case type
-            Case &HE7, &HEF, &H63 : Return Encoding.Unicode.GetString(b)
-            Case &HA7, &HAF, &H23 : Return Encoding.GetEncoding(1252).GetString(b)
+            Case &HE7, &H63 : Return Encoding.Unicode.GetString(b)
+            Case &HA7, &H23 : Return Encoding.GetEncoding(1252).GetString(b)
             Case Else : Return b
         End Select
     End Function

@@ -27,4 +27,13 @@ Friend Module Db
         m.GetDataset(ds, "check", "select name from emp order by id")
         Return String.Join(",", ds.Tables("check").Rows.Cast(Of DataRow).Select(Function(r) r("name").ToString()))
     End Function
+
+    ''' <summary>
+    ''' Opens the connection of m and begins a transaction on it, as a caller of OrmData does.
+    ''' </summary>
+    Friend Function Begin(ByVal m As Mydata) As OrmTransection
+        Dim cn As IDbConnection = m.IConnection
+        cn.Open()
+        Return New OrmTransection(cn, cn.BeginTransaction())
+    End Function
 End Module

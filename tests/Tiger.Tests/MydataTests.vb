@@ -160,9 +160,7 @@ Public Class MydataTests
 
         Dim events As New List(Of OrmEventArgs)
         AddHandler m.m_OnRowUpdated, Sub(sender, e) events.Add(e)
-        Dim cn As IDbConnection = m.IConnection
-        cn.Open()
-        Dim tr As New OrmTransection(cn, cn.BeginTransaction())
+        Dim tr As OrmTransection = Db.Begin(m)
         ds.Tables("emp").Rows.Add(Nothing, "dan")
         ds.Tables("emp").Rows(0)("name") = "al"
         Assert.False(orm.Update(tr))
@@ -232,16 +230,14 @@ Public Class MydataTests
         orm.Fill()
         Dim ids As New List(Of String)
         AddHandler m.m_OnRowUpdated, Sub(sender, e) ids.Add(e.m_NewID)
-        Dim cn As IDbConnection = m.IConnection
-        cn.Open()
-        Dim tr As New OrmTransection(cn, cn.BeginTransaction())
+        Dim tr As OrmTransection = Db.Begin(m)
         ds.Tables("emp").Rows.Add("dan")
         Assert.False(orm.Update(ds, "EMP", tr, "select id, name from emp"))
         tr.Transaction.Commit()
         Assert.Equal({"4"}, ids.ToArray())
 
-        tr = New OrmTransection(cn, cn.BeginTransaction())
-        cn.Close()
+        tr = New OrmTransection(m.IConnection, m.IConnection.BeginTransaction())
+        m.IConnection.Close()
         ds.Tables("emp").Rows.Add("eve")
         Assert.True(orm.Update(tr))
         Assert.Equal("ann,bob,cid,dan", Db.Names(m))
