@@ -219,10 +219,10 @@ Public Module MyVb
                 ' numbers.
                 If IsDate(_value1) Then
                     Return Condition(Date.MinValue, _con, _value1, _value2)
-                ElseIf IsNumeric(_value1) Then
-                    Return Condition(Double.MinValue, _con, _value1, _value2)
                 ElseIf TypeOf _value1 Is Boolean Then
                     Return Condition(False, _con, _value1, _value2)
+                ElseIf IsNumeric(_value1) Then
+                    Return Condition(Double.MinValue, _con, _value1, _value2)
                 ElseIf TypeOf _value1 Is String Then
                     Return Condition(String.Empty, _con, _value1, _value2)
                 Else
@@ -235,10 +235,10 @@ Public Module MyVb
                 ' caller.
                 If IsDate(_value1) Then
                     Return Condition(Convert.ToDateTime(Obj), _con, _value1, _value2)
-                ElseIf IsNumeric(_value1) Then
-                    Return Condition(Convert.ToDecimal(Obj), _con, _value1, _value2)
                 ElseIf TypeOf _value1 Is Boolean Then
                     Return Condition(Convert.ToBoolean(Obj), _con, _value1, _value2)
+                ElseIf IsNumeric(_value1) Then
+                    Return Condition(Convert.ToDecimal(Obj), _con, _value1, _value2)
                 ElseIf TypeOf _value1 Is String Then
                     Return Condition(Obj.ToString, _con, _value1, _value2)
                 Else

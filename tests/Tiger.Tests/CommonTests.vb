@@ -204,6 +204,8 @@ Public Class CommonTests
         Assert.True(MyVb.IsValue(Nothing, Enm_Condition._น้อยกว่า, -1000))
         Assert.True(MyVb.IsValue("", Enm_Condition._น้อยกว่า, "a"))
         Assert.False(MyVb.IsValue("a", Enm_Condition._Empty, "a"))
+        Assert.True(MyVb.IsValue(True, Enm_Condition._เท่ากับ, True))
+        Assert.False(MyVb.IsValue(False, Enm_Condition._เท่ากับ, True))
         Assert.ThrowsAny(Of Exception)(Function() MyVb.IsValue(5, Enm_Condition._ระหว่าง, 1))
         Assert.ThrowsAny(Of Exception)(Function() MyVb.IsValue(5, Enm_Condition._เท่ากับ, Nothing))
     End Sub
@@ -220,11 +222,13 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C8_Asc_and_Chr_round_trip_ascii()
+    Public Sub C8_Asc_and_Chr_round_trip_ascii_and_the_code_page()
         For i As Integer = 32 To 126
             Assert.Equal(i, MyVb.Asc(MyVb.Chr(i)))
             Assert.Equal(i, MyVb.Asc(CStr(MyVb.Chr(i))))
         Next
+        Assert.Equal(233, MyVb.Asc(ChrW(233)))
+        Assert.Equal(ChrW(233), MyVb.Chr(233))
         Assert.ThrowsAny(Of Exception)(Function() MyVb.Chr(65536))
         Assert.ThrowsAny(Of Exception)(Function() MyVb.Chr(-32769))
     End Sub
@@ -263,6 +267,10 @@ Public Class CommonTests
         Assert.Equal("db1", back("Server"))
         Assert.Equal("sa", back("User"))
         Assert.Equal("", back("Port"))
+        For i As Integer = 1 To 20
+            Registy.SetRegisty(New SortedList From {{"Path", "xyz~"}}, keyPath)
+            Assert.Equal("xyz~", Registy.GetRegisty(New SortedList From {{"Path", ""}}, keyPath)("Path"))
+        Next
         Assert.ThrowsAny(Of Exception)(Function() Registy.GetRegisty(values, ""))
         Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(keyPath)
     End Sub
