@@ -14,7 +14,7 @@ Namespace Mydata
             Dim m As Match
             ' The numbering continues from the rightmost match in the text, which is not
             ' necessarily the highest number.
-            Dim matchs As MatchCollection = Regex.Matches(sqlstr, "(@p[1-9]+)")
+            Dim matchs As MatchCollection = Regex.Matches(sqlstr, "(@p[0-9]+)")
             Dim pnum As Integer
             If matchs.Count > 0 Then
                 ' Substring(2) drops the "@p" prefix and keeps the digits, so a last match of
@@ -231,7 +231,7 @@ Namespace Mydata
                 Return _param
             End Get
             Set(ByVal Value As OrmParameter)
-                _params(index) = Value
+                _params(index) = Value.Parameter
             End Set
         End Property
 
@@ -243,7 +243,7 @@ Namespace Mydata
             End Get
             Set(ByVal Value As OrmParameter)
                 parameterName = parameterName.ToLower
-                _params(parameterName) = CType(Value, System.Data.IDbDataParameter)
+                _params(parameterName) = Value.Parameter
             End Set
         End Property
         Public Sub Remove(ByVal value As Object) Implements System.Collections.IList.Remove
@@ -381,10 +381,13 @@ Namespace Mydata
         End Sub
 
         ''' <summary>
-        ''' Set by OrmParameters.Item on every lookup. Members that read _param fail until this has
-        ''' been assigned.
+        ''' Set by OrmParameters.Item on every lookup, and read by its setters, which store this
+        ''' provider parameter. Members that read _param fail until this has been assigned.
         ''' </summary>
-        Friend WriteOnly Property Parameter() As IDbDataParameter
+        Friend Property Parameter() As IDbDataParameter
+            Get
+                Return _param
+            End Get
             Set(ByVal value As IDbDataParameter)
                 _param = value
             End Set

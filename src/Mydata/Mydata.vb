@@ -372,6 +372,7 @@ Public Class Mydata
         Catch ex As Exception
             Throw ex
         End Try
+        Return dataDS
     End Function
 
     ''' <summary>
@@ -427,6 +428,7 @@ Public Class Mydata
             End If
         Catch ex As Exception
             MsgBox(ex.StackTrace)
+            Throw ex
         End Try
 
         ' P_ID is a client-side counter rebuilt on each load, so numbering restarts: three fetched
@@ -548,6 +550,7 @@ Public Class Mydata
                         Conn.Close()
                     End If
                     If Not Cb Is Nothing Then
+                        Cb.Dispose()
                         Cb = Nothing
                     End If
                     _idencol = Nothing
@@ -595,6 +598,7 @@ Public Class Mydata
                         Connsy.Close()
                     End If
                     If Not xCmd Is Nothing Then
+                        xCmd.Dispose()
                         xCmd = Nothing
                     End If
                     _idencol = Nothing
@@ -711,7 +715,7 @@ Public Class Mydata
                         Conn.Close()
                     End If
                 End Try
-                Exit Function
+                Return True
 
             Case Enm_Db.Sybase
                 Try
@@ -736,7 +740,7 @@ Public Class Mydata
                     End If
                     cmdsy = Nothing
                 End Try
-                Exit Function
+                Return True
         End Select
     End Function
 

@@ -111,6 +111,7 @@ Namespace Mydata
                     Adapter.SelectCommand.Transaction = value.Transaction
 
                 Catch ex As Exception
+                    Throw ex
                 End Try
 
             End Set
@@ -187,9 +188,10 @@ Namespace Mydata
         Private Sub SqlDataAdapter_RowUpdated(sender As Object, e As System.Data.SqlClient.SqlRowUpdatedEventArgs) Handles da.RowUpdated
             If e.StatementType = StatementType.Insert Then
                 ' @@identity is read on the same connection and transaction as the insert, right
-                ' after that row, so the value belongs to it.
-                _Cmd_id.Connection = CType(_OT.Connnection, SqlConnection)
-                _Cmd_id.Transaction = CType(_OT.Transaction, SqlTransaction)
+                ' after that row, so the value belongs to it. Without a transaction that is the
+                ' adapter's own connection.
+                _Cmd_id.Connection = CType(If(_OT Is Nothing, IConnection, _OT.Connnection), SqlConnection)
+                _Cmd_id.Transaction = CType(If(_OT Is Nothing, Nothing, _OT.Transaction), SqlTransaction)
                 _RowInsert(e.Row, _Cmd_id)
             ElseIf e.StatementType = StatementType.Update Then
                 Dim e2 As New OrmEventArgs(e.Row, StatementType.Update)
@@ -208,8 +210,8 @@ Namespace Mydata
         ''' <remarks></remarks>
         Private Sub AsaDataAdapter_RowUpdated(sender As Object, e As iAnywhere.Data.AsaClient.AsaRowUpdatedEventArgs) Handles dasy.RowUpdated
             If e.StatementType = StatementType.Insert Then
-                _Cmdsy_id.Connection = CType(_OT.Connnection, AsaConnection)
-                _Cmdsy_id.Transaction = CType(_OT.Transaction, AsaTransaction)
+                _Cmdsy_id.Connection = CType(If(_OT Is Nothing, IConnection, _OT.Connnection), AsaConnection)
+                _Cmdsy_id.Transaction = CType(If(_OT Is Nothing, Nothing, _OT.Transaction), AsaTransaction)
                 _RowInsert(e.Row, _Cmdsy_id)
             ElseIf e.StatementType = StatementType.Update Then
                 Dim e2 As New OrmEventArgs(e.Row, StatementType.Update)
@@ -271,23 +273,27 @@ Namespace Mydata
                     If IConnection.State = ConnectionState.Closed Then IConnection.Open()
                 End If
             Catch ex As Exception
-
+                Throw ex
             End Try
 
             ' ในกรณีมี Connect ใหม่
             Select Case _adoCon
                 Case Enm_Db.SqlServer
                     Dim temcon As IDbConnection
+                    Dim temtr As IDbTransaction
+                    Dim e As SqlCommandBuilder
                     Try
 
                         If UpdateSql Is Nothing OrElse UpdateSql.Trim.Equals(String.Empty) Then
-                            If Transaction.Connnection Is Adapter.SelectCommand.Connection Then
+                            If Transaction Is Nothing OrElse Transaction.Connnection Is Adapter.SelectCommand.Connection Then
                                 da = CType(Me.Adapter, SqlDataAdapter)
                             Else
                                 ' The caller's transaction runs on another connection, so the
                                 ' select command is pointed at it for the write. The original
-                                ' connection is restored in Finally from temcon.
+                                ' connection and transaction are restored in Finally from temcon
+                                ' and temtr.
                                 temcon = Adapter.SelectCommand.Connection
+                                temtr = Adapter.SelectCommand.Transaction
                                 Adapter.SelectCommand.Connection = Transaction.Connnection
                                 da = CType(Me.Adapter, SqlDataAdapter)
                             End If
@@ -295,14 +301,14 @@ Namespace Mydata
                             ' Assigning to the WithEvents field da attaches
                             ' SqlDataAdapter_RowUpdated, so this separate adapter raises the same
                             ' row events. Me.Adapter is left untouched.
-                            da = New SqlDataAdapter(UpdateSql, CType(Transaction.Connnection, SqlConnection))
+                            da = New SqlDataAdapter(UpdateSql, CType(If(Transaction Is Nothing, IConnection, Transaction.Connnection), SqlConnection))
 
                         End If
                         ' The builder generates insert, update and delete commands from the select
                         ' text, which must return key columns. Generated commands take their
                         ' transaction from the select command, which ties the writes to the
                         ' caller's transaction.
-                        Dim e As New SqlCommandBuilder(da)
+                        e = New SqlCommandBuilder(da)
                         If Not Transaction Is Nothing Then
                             da.SelectCommand.Transaction = CType(Transaction.Transaction, SqlTransaction)
                         End If
@@ -317,8 +323,6 @@ Namespace Mydata
                             da.Update(.Select("", "", DataViewRowState.Added))
                         End With
 
-                        e.Dispose()
-
                         Return False
 
                     Catch ex As SqlException
@@ -331,7 +335,11 @@ Namespace Mydata
                         If Transaction Is Nothing Then
                             IConnection.Close()
                         End If
-                        If Not temcon Is Nothing Then Adapter.SelectCommand.Connection = temcon
+                        If Not temcon Is Nothing Then
+                            Adapter.SelectCommand.Connection = temcon
+                            Adapter.SelectCommand.Transaction = temtr
+                        End If
+                        If Not e Is Nothing Then e.Dispose()
                         ' Setting da to Nothing detaches the handler. Row events fire only during
                         ' an Update call.
                         da = Nothing
@@ -339,13 +347,16 @@ Namespace Mydata
                     End Try
                 Case Enm_Db.Sybase
                     Dim temcon As IDbConnection
+                    Dim temtr As IDbTransaction
+                    Dim e As AsaCommandBuilder
                     Try
 
                         If UpdateSql Is Nothing OrElse UpdateSql.Trim.Equals(String.Empty) Then
-                            If Transaction.Connnection Is Adapter.SelectCommand.Connection Then
+                            If Transaction Is Nothing OrElse Transaction.Connnection Is Adapter.SelectCommand.Connection Then
                                 dasy = CType(Me.Adapter, AsaDataAdapter)
                             Else
                                 temcon = Adapter.SelectCommand.Connection
+                                temtr = Adapter.SelectCommand.Transaction
                                 Adapter.SelectCommand.Connection = Transaction.Connnection
                                 dasy = CType(Me.Adapter, AsaDataAdapter)
                             End If
@@ -353,9 +364,9 @@ Namespace Mydata
                             ' Assigning to the WithEvents field dasy attaches
                             ' AsaDataAdapter_RowUpdated, so this adapter raises the same row
                             ' events.
-                            dasy = New AsaDataAdapter(UpdateSql, CType(Transaction.Connnection, AsaConnection))
+                            dasy = New AsaDataAdapter(UpdateSql, CType(If(Transaction Is Nothing, IConnection, Transaction.Connnection), AsaConnection))
                         End If
-                        Dim e As New AsaCommandBuilder(dasy)
+                        e = New AsaCommandBuilder(dasy)
                         If Not Transaction Is Nothing Then
                             dasy.SelectCommand.Transaction = CType(Transaction.Transaction, AsaTransaction)
                         End If
@@ -365,8 +376,6 @@ Namespace Mydata
                             dasy.Update(.Select("", "", DataViewRowState.ModifiedCurrent))
                             dasy.Update(.Select("", "", DataViewRowState.Added))
                         End With
-
-                        e.Dispose()
 
                         Return False
 
@@ -380,7 +389,11 @@ Namespace Mydata
                         If Transaction Is Nothing Then
                             IConnection.Close()
                         End If
-                        If Not temcon Is Nothing Then Adapter.SelectCommand.Connection = temcon
+                        If Not temcon Is Nothing Then
+                            Adapter.SelectCommand.Connection = temcon
+                            Adapter.SelectCommand.Transaction = temtr
+                        End If
+                        If Not e Is Nothing Then e.Dispose()
                         dasy = Nothing
                         _OT = Nothing
                     End Try

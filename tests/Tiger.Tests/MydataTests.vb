@@ -44,8 +44,7 @@ Public Class MydataTests
     Public Sub D4_GetSchema_gives_key_and_types_without_rows(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
-        m.GetSchema(ds, "emp", "select id, name from emp")
-        Dim t As DataTable = ds.Tables("emp")
+        Dim t As DataTable = m.GetSchema(ds, "emp", "select id, name from emp").Tables("emp")
         Assert.Equal(0, t.Rows.Count)
         Assert.Equal("id", t.PrimaryKey.Single().ColumnName)
         Assert.Equal(GetType(String), t.Columns("name").DataType)
@@ -55,6 +54,7 @@ Public Class MydataTests
     Public Sub D5_parameters_select_then_change(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Assert.Equal("select * from emp where id > @p1 and name <> @p2", m.sqlStrFormat("select * from emp where id > ? and name <> ?"))
+        Assert.Equal("select * from emp where id = @p2 or id = @p10 or id = @p11", m.sqlStrFormat("select * from emp where id = @p2 or id = @p10 or id = ?"))
         Dim ds As New DataSet
         m.CreateAdapter("select name from emp where id >= ? order by id", "byid")
         m.AddParameter("byid", "@p1", "I", 2)
@@ -146,7 +146,7 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D12_OrmData_fills_and_saves_in_a_transaction(ByVal kind As Enm_Db)
+    Public Sub D12_OrmData_fills_and_saves_with_and_without_a_transaction(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
         m.Dataset = ds
@@ -155,6 +155,14 @@ Public Class MydataTests
         orm.IParameters.Add("@p1", DbType.Int32, 3)
         Assert.Equal(DbType.Int32, orm.IParameters("@P1").ORMType)
         Assert.Equal(3, orm.IParameters(0).Value)
+        ' Either indexer puts back the provider parameter that a wrapper views.
+        Dim kept As OrmParameter = orm.IParameters(0)
+        orm.IParameters.Clear()
+        orm.IParameters.Add("@p1", DbType.Int32, 1)
+        orm.IParameters(0) = kept
+        orm.IParameters.Clear()
+        orm.IParameters.Add("@p1", DbType.Int32, 1)
+        orm.IParameters("@P1") = kept
         orm.Fill()
         Assert.Equal(2, ds.Tables("emp").Rows.Count)
 
@@ -170,6 +178,14 @@ Public Class MydataTests
         Assert.Equal({StatementType.Update, StatementType.Insert}, events.Select(Function(e) e.m_StatementType).ToArray())
         Assert.Equal("4", events(1).m_NewID)
         Assert.Equal("al,bob,cid,dan", Db.Names(m))
+
+        ds.AcceptChanges()
+        events.Clear()
+        ds.Tables("emp").Rows.Add(Nothing, "eve")
+        Assert.False(orm.Update(ds, "emp", Nothing))
+        Assert.Equal("5", events.Single().m_NewID)
+        Assert.Equal(ConnectionState.Closed, m.State)
+        Assert.Equal("al,bob,cid,dan,eve", Db.Names(m))
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
@@ -241,5 +257,11 @@ Public Class MydataTests
         ds.Tables("emp").Rows.Add("eve")
         Assert.True(orm.Update(tr))
         Assert.Equal("ann,bob,cid,dan", Db.Names(m))
+
+        ds.AcceptChanges()
+        ds.Tables("emp").Rows.Add("fay")
+        Assert.False(orm.Update(ds, "emp", Nothing, "select id, name from emp"))
+        Assert.Equal({"4", "5"}, ids.ToArray())
+        Assert.Equal("ann,bob,cid,dan,fay", Db.Names(m))
     End Sub
 End Class
