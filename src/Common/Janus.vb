@@ -93,10 +93,10 @@ Public Module Janus
     ' Without a saved file the grid keeps its current layout.
     If fileInfo.Exists Then
       Try
-        Dim filestream As New FileStream(fileInfo.FullName, FileMode.Open)
-        gridex1.LoadLayoutFile(filestream)
-        filestream.Close()
-        filestream = Nothing
+        ' Using closes the file even when the grid rejects its contents.
+        Using filestream As New FileStream(fileInfo.FullName, FileMode.Open)
+          gridex1.LoadLayoutFile(filestream)
+        End Using
       Catch ex As Exception
       End Try
     End If
@@ -111,7 +111,7 @@ Public Module Janus
     Try
       ' Only the first matching row is read. Nothing is returned when the value is not in the
       ' list.
-      dra = dt.Select(MCC.ValueMember & "='" & MCC.Value & "'")
+      dra = dt.Select(MCC.ValueMember & "='" & (MCC.Value & String.Empty).Replace("'", "''") & "'")
       If dra.Length >= 1 Then
         Return dra(0)(Col)
       End If
