@@ -8,11 +8,14 @@ Public Class Picture
         _Msg = New Tiger.Common.Stc_Msg(Lang)
     End Sub
     Public Sub OpenPic(ByVal ArrByte() As Byte, Optional ByVal Type As String = "bmp")
-        _type = Type
-        _objByte = ArrByte
+        ' Each call works on its own copy, so a second call cannot change or clear the picture of
+        ' a thread that is still running.
+        Dim oPic As Picture = CType(MemberwiseClone(), Picture)
+        oPic._type = Type
+        oPic._objByte = ArrByte
         ' OpenPic returns at once; writing the file and starting the viewer run on a separate
         ' thread, so the caller is not held up by disk or shell work.
-        Dim oTh As New Threading.Thread(AddressOf _OpenPic)
+        Dim oTh As New Threading.Thread(AddressOf oPic._OpenPic)
         oTh.Start()
     End Sub
     Private Sub _OpenPic()
@@ -31,11 +34,10 @@ Public Class Picture
 
         Dim spath As String = Tiger.Common.Path.GetTempFile(_type, "tmp")
         Try
-            Dim Stream As New IO.FileStream(spath, IO.FileMode.Create, IO.FileAccess.Write)
-            Stream.Write(_objByte, 0, _objByte.Length)
-            Stream.Flush()
-            Stream.Close()
-            Stream = Nothing
+            Using Stream As New IO.FileStream(spath, IO.FileMode.Create, IO.FileAccess.Write)
+                Stream.Write(_objByte, 0, _objByte.Length)
+                Stream.Flush()
+            End Using
         Catch ex As Security.SecurityException
             _objByte = Nothing
             System.Windows.Forms.MessageBox.Show(_Msg.โปรดตั้ง_สิทธิ์การเขียนข้อมูลใน_Folder_ + vbCrLf + Tiger.Common.Path.GetTempPath)
