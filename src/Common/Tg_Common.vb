@@ -22,9 +22,9 @@ Namespace Common
     ''' Stored in one byte.
     ''' </summary>
     Public Enum Enm_JCombo As Byte
-        Empty = CByte(0)
-        NotList = CByte(1)
-        Complete = CByte(2)
+        Empty = 0
+        NotList = 1
+        Complete = 2
     End Enum
 
 

@@ -396,7 +396,7 @@ Public Class Mydata
                     da = Nothing
                 Case Enm_Db.Sybase
                     dasy = New AsaDataAdapter(strsql, Connsy)
-                    dasy.Fill(CType(dataDS, DataSet), tbName)
+                    dasy.Fill(dataDS, tbName)
                     dasy.Dispose()
                     dasy = Nothing
             End Select
@@ -462,7 +462,7 @@ Public Class Mydata
                 Case Enm_Db.SqlServer
                     DaList(tbName).Fill(dataDS, tbName)
                 Case Enm_Db.Sybase
-                    DaList(tbName).Fill(CType(dataDS, DataSet), tbName)
+                    DaList(tbName).Fill(dataDS, tbName)
             End Select
         Catch ex As Exception
             Throw ex
@@ -571,18 +571,18 @@ Public Class Mydata
                     If UseTransaction Then
                         dasy.SelectCommand.Transaction = CTRsy
                         If IdentityCol Is Nothing Then
-                            dasy.Update(CType(dt.Select("", "", DataViewRowState.Deleted), DataRow()))
-                            dasy.Update(CType(dt.Select("", "", DataViewRowState.ModifiedCurrent), DataRow()))
-                            dasy.Update(CType(dt.Select("", "", DataViewRowState.Added), DataRow()))
+                            dasy.Update(dt.Select("", "", DataViewRowState.Deleted))
+                            dasy.Update(dt.Select("", "", DataViewRowState.ModifiedCurrent))
+                            dasy.Update(dt.Select("", "", DataViewRowState.Added))
                         Else
-                            dasy.Update(CType(ds, DataSet), tbName)
+                            dasy.Update(ds, tbName)
 
                         End If
                     Else
                         If IdentityCol Is Nothing Then
                             dasy.Update(dt)
                         Else
-                            dasy.Update(CType(ds, DataSet), tbName)
+                            dasy.Update(ds, tbName)
                         End If
                         ds.Tables(tbName).AcceptChanges()
                     End If

@@ -440,8 +440,7 @@ Namespace Mydata
             Set(ByVal Value As DbType)
                 Select Case _adoConn
                     Case Enm_Db.SqlServer
-                        Dim ret As SqlDbType = CType(GetDataType(Value, Enm_Db.SqlServer), SqlDbType)
-                        CType(_param, SqlParameter).SqlDbType = ret
+                        CType(_param, SqlParameter).SqlDbType = CType(GetDataType(Value, Enm_Db.SqlServer), SqlDbType)
                     Case Enm_Db.Sybase
                         CType(_param, iAnywhere.Data.AsaClient.AsaParameter).AsaDbType = CType(GetDataType(Value, Enm_Db.Sybase), iAnywhere.Data.AsaClient.AsaDbType)
                 End Select
