@@ -34,7 +34,6 @@ Public Module MyVb
     Private en As System.Text.ASCIIEncoding
     Public Function Asc(ByVal c As Char) As Integer
 
-        Dim s As String = "ไม่มีการส่งค่ามา"
         Try
             ' The ASCII path below runs only if the String overload throws, and it accepts only a
             ' result of exactly one byte.
@@ -70,7 +69,7 @@ Public Module MyVb
 
             '   Get single-byte array.
             If (enc.GetMaxByteCount(1) = 1) Then
-                Dim byteCount As Integer = enc.GetBytes(charSet, 0, 1, byteString, 0)
+                enc.GetBytes(charSet, 0, 1, byteString, 0)
                 Return byteString(0)
             End If
 
@@ -127,16 +126,15 @@ Public Module MyVb
                 Dim arrA() As Char = New [Char](1) {}
                 Dim byteA() As Byte = New [Byte](1) {}
                 Dim dec As Decoder = enc.GetDecoder()
-                Dim count As Integer
                 If (CharCode >= &H0 AndAlso CharCode <= &HFF) Then
                     byteA(0) = CType((CharCode And &HFF), Byte)
-                    count = dec.GetChars(byteA, 0, 1, arrA, 0)
+                    dec.GetChars(byteA, 0, 1, arrA, 0)
                 Else
                     ' For a negative code the mask still picks bits 8 to 15: -32448 gives lead
                     ' &H81 and trail &H40.
                     byteA(0) = CType(((CharCode And &HFF00) / &H100), Byte)
                     byteA(1) = CType((CharCode And &HFF), Byte)
-                    count = dec.GetChars(byteA, 0, 2, arrA, 0)
+                    dec.GetChars(byteA, 0, 2, arrA, 0)
                 End If
                 ' Only the first decoded character is returned.
                 Return arrA(0)
@@ -287,7 +285,7 @@ Public Module MyVb
         If Not IsEmpty(Obj) Then
             Try
                 ' Strings are parsed with the current culture.
-                Dim d As Decimal = Convert.ToDecimal(Obj)
+                Convert.ToDecimal(Obj)
                 Return True
             Catch ex As Exception
             End Try
@@ -324,7 +322,7 @@ Public Module MyVb
             Try
                 ' Convert.ToDateTime throws for numeric types, so a number is never taken as a
                 ' date here.
-                Dim d As DateTime = Convert.ToDateTime(Obj)
+                Convert.ToDateTime(Obj)
                 Return True
             Catch ex As Exception
             End Try

@@ -478,8 +478,6 @@ Public Class Mydata
     Public Function Update(ByVal ds As DataSet, ByVal tbName As String, ByVal UseTransaction As Boolean, Optional ByVal IdentityCol As DataColumn = Nothing, Optional ByVal _UpdateSql As String = "") As Boolean
         Dim dt As DataTable
         Dim Cb As SqlCommandBuilder
-        Dim Xex As SqlException
-        Dim EX As System.Exception
         Dim xCmd As AsaCommandBuilder
 
         tbName = tbName.ToLower
@@ -540,11 +538,9 @@ Public Class Mydata
 
                     Return False
                 Catch Sx As SqlException
-                    Xex = Sx
-                    Throw Xex
-                Catch ex
-                    EX = ex
-                    Throw EX
+                    Throw Sx
+                Catch ex As System.Exception
+                    Throw ex
                 Finally
                     If UseTransaction = False Then
                         Conn.Close()
@@ -590,7 +586,7 @@ Public Class Mydata
                     Return False
                 Catch sx As AsaException
                     Throw sx
-                Catch ex
+                Catch ex As System.Exception
                     Throw ex
                 Finally
 
@@ -690,7 +686,6 @@ Public Class Mydata
     ''' </summary>
     Public Function ExecuteNonQuery(ByVal tbname As String, ByVal UseTransaction As Boolean) As Boolean
         Dim cmddel As SqlCommand, xCmd As AsaCommand
-        Dim Xex As SqlException, Yex As AsaException
         tbname = tbname.ToLower
         Select Case _adoCon
             Case Enm_Db.SqlServer
@@ -708,8 +703,7 @@ Public Class Mydata
                     cmddel = Nothing
                     Exit Try
                 Catch Sx As SqlException
-                    Xex = Sx
-                    Throw Xex
+                    Throw Sx
                 Finally
                     If Not UseTransaction Then
                         Conn.Close()
@@ -732,8 +726,7 @@ Public Class Mydata
                     xCmd = Nothing
                     Exit Try
                 Catch Sy As AsaException
-                    Yex = Sy
-                    Throw Yex
+                    Throw Sy
                 Finally
                     If Not UseTransaction Then
                         Connsy.Close()
@@ -752,7 +745,6 @@ Public Class Mydata
         Dim cmddel As SqlCommand, xCmd As AsaCommand
         Dim returnstr As String = String.Empty
         Dim o As Object
-        Dim Xex As SqlException, Yex As AsaException, ex As System.Exception
         tbname = tbname.ToLower
         Select Case _adoCon
             Case Enm_Db.SqlServer
@@ -773,14 +765,13 @@ Public Class Mydata
                             returnstr = CType(o, String)
                         End If
 
-                    Catch ex
+                    Catch ex As System.Exception
                         Throw ex
                     End Try
                     cmddel = Nothing
                     Return returnstr
                 Catch Sx As SqlException
-                    Xex = CType(Sx, SqlException)
-                    Throw Xex
+                    Throw Sx
 
                 Finally
                     If Not UseTransaction Then
@@ -806,14 +797,13 @@ Public Class Mydata
                         Else
                             returnstr = CType(o, String)
                         End If
-                    Catch ex
+                    Catch ex As System.Exception
                         Throw ex
                     End Try
                     xCmd = Nothing
                     Return returnstr
                 Catch Sy As AsaException
-                    Yex = CType(Sy, AsaException)
-                    Throw Yex
+                    Throw Sy
 
                 Finally
                     If Not UseTransaction Then

@@ -175,9 +175,8 @@ Namespace Mydata
             Catch ex As Exception
                 Throw New Exception("ไม่สามารถหา Identity ได้ เนื่องจาก" & vbNewLine & ex.Message)
             End Try
-            Dim e2 As New OrmEventArgs(curRow, StatementType.Insert, _newId)
             ' The sender is the tbName field, not the name passed to Update.
-            RaiseEvent m_OnRowUpdated(tbName, e2)
+            RaiseEvent m_OnRowUpdated(tbName, New OrmEventArgs(curRow, StatementType.Insert, _newId))
         End Sub
         ''' <summary>
         ''' สำหรับ Sql Server หลัง Update แล้ว เรียกใช้ event ของแต่ละ Table
@@ -194,12 +193,10 @@ Namespace Mydata
                 _Cmd_id.Transaction = CType(If(_OT Is Nothing, Nothing, _OT.Transaction), SqlTransaction)
                 _RowInsert(e.Row, _Cmd_id)
             ElseIf e.StatementType = StatementType.Update Then
-                Dim e2 As New OrmEventArgs(e.Row, StatementType.Update)
-                RaiseEvent m_OnRowUpdated(tbName, e2)
+                RaiseEvent m_OnRowUpdated(tbName, New OrmEventArgs(e.Row, StatementType.Update))
 
             ElseIf e.StatementType = StatementType.Delete Then
-                Dim e2 As New OrmEventArgs(e.Row, StatementType.Delete)
-                RaiseEvent m_OnRowUpdated(tbName, e2)
+                RaiseEvent m_OnRowUpdated(tbName, New OrmEventArgs(e.Row, StatementType.Delete))
             End If
         End Sub
         ''' <summary>
@@ -214,12 +211,10 @@ Namespace Mydata
                 _Cmdsy_id.Transaction = CType(If(_OT Is Nothing, Nothing, _OT.Transaction), AsaTransaction)
                 _RowInsert(e.Row, _Cmdsy_id)
             ElseIf e.StatementType = StatementType.Update Then
-                Dim e2 As New OrmEventArgs(e.Row, StatementType.Update)
-                RaiseEvent m_OnRowUpdated(tbName, e2)
+                RaiseEvent m_OnRowUpdated(tbName, New OrmEventArgs(e.Row, StatementType.Update))
 
             ElseIf e.StatementType = StatementType.Delete Then
-                Dim e2 As New OrmEventArgs(e.Row, StatementType.Delete)
-                RaiseEvent m_OnRowUpdated(tbName, e2)
+                RaiseEvent m_OnRowUpdated(tbName, New OrmEventArgs(e.Row, StatementType.Delete))
             End If
         End Sub
 
