@@ -478,7 +478,7 @@ Public Class Mydata
     Public Function Update(ByVal ds As DataSet, ByVal tbName As String, ByVal UseTransaction As Boolean, Optional ByVal IdentityCol As DataColumn = Nothing, Optional ByVal _UpdateSql As String = "") As Boolean
         Dim dt As DataTable
         Dim Cb As SqlCommandBuilder
-        Dim xCmd As AsaCommandBuilder
+        Dim Cbsy As AsaCommandBuilder
 
         tbName = tbName.ToLower
         ' GetChanges returns Nothing when nothing changed, and then the connection is not touched.
@@ -563,7 +563,7 @@ Public Class Mydata
                     Else
                         dasy = New AsaDataAdapter(_UpdateSql, Connsy)
                     End If
-                    xCmd = New AsaCommandBuilder(dasy)
+                    Cbsy = New AsaCommandBuilder(dasy)
                     If UseTransaction Then
                         dasy.SelectCommand.Transaction = CTRsy
                         If IdentityCol Is Nothing Then
@@ -593,9 +593,9 @@ Public Class Mydata
                     If UseTransaction = False Then
                         Connsy.Close()
                     End If
-                    If Not xCmd Is Nothing Then
-                        xCmd.Dispose()
-                        xCmd = Nothing
+                    If Not Cbsy Is Nothing Then
+                        Cbsy.Dispose()
+                        Cbsy = Nothing
                     End If
                     _idencol = Nothing
                     dasy = Nothing
@@ -657,26 +657,26 @@ Public Class Mydata
     ''' the connection is touched.
     ''' </summary>
     Public Function ExecuteNonQuery(ByVal QueryString As String) As Integer
-        Dim cmddel As System.Data.IDbCommand
+        Dim xCmd As System.Data.IDbCommand
         If (QueryString & String.Empty).Trim.Equals(String.Empty) Then
             Throw New Exception("ไม่ได้ส่ง QueryString มา")
         End If
         Try
             Select Case _adoCon
                 Case Enm_Db.SqlServer
-                    cmddel = New SqlCommand(QueryString, Conn)
+                    xCmd = New SqlCommand(QueryString, Conn)
                 Case Enm_Db.Sybase
-                    cmddel = New AsaCommand(QueryString, Connsy)
+                    xCmd = New AsaCommand(QueryString, Connsy)
             End Select
-            If cmddel.Connection.State = ConnectionState.Closed Then
-                cmddel.Connection.Open()
+            If xCmd.Connection.State = ConnectionState.Closed Then
+                xCmd.Connection.Open()
             End If
-            Return cmddel.ExecuteNonQuery
+            Return xCmd.ExecuteNonQuery
         Catch ex As System.Exception
             Throw ex
         Finally
-            cmddel.Dispose()
-            cmddel = Nothing
+            xCmd.Dispose()
+            xCmd = Nothing
         End Try
     End Function
 
@@ -685,22 +685,22 @@ Public Class Mydata
     ''' command keeps CTR afterwards and the connection stays open.
     ''' </summary>
     Public Function ExecuteNonQuery(ByVal tbname As String, ByVal UseTransaction As Boolean) As Boolean
-        Dim cmddel As SqlCommand, xCmd As AsaCommand
+        Dim Sc As SqlCommand, xCmd As AsaCommand
         tbname = tbname.ToLower
         Select Case _adoCon
             Case Enm_Db.SqlServer
                 Try
-                    cmddel = CType(DaList(tbname).SelectCommand, SqlCommand)
+                    Sc = CType(DaList(tbname).SelectCommand, SqlCommand)
 
                     If Conn.State = ConnectionState.Closed Then
                         Conn.Open()
                     End If
                     If UseTransaction Then
-                        cmddel.Transaction = CTR
+                        Sc.Transaction = CTR
                     End If
 
-                    cmddel.ExecuteNonQuery()
-                    cmddel = Nothing
+                    Sc.ExecuteNonQuery()
+                    Sc = Nothing
                     Exit Try
                 Catch Sx As SqlException
                     Throw Sx
@@ -742,23 +742,23 @@ Public Class Mydata
     ''' Other values go through VB string conversion, so 42 becomes "42".
     ''' </summary>
     Public Function ExecuteScalar(ByVal tbname As String, Optional ByVal UseTransaction As Boolean = False) As String
-        Dim cmddel As SqlCommand, xCmd As AsaCommand
+        Dim Sc As SqlCommand, xCmd As AsaCommand
         Dim returnstr As String = String.Empty
         Dim o As Object
         tbname = tbname.ToLower
         Select Case _adoCon
             Case Enm_Db.SqlServer
                 Try
-                    cmddel = CType(DaList(tbname).SelectCommand, SqlCommand)
+                    Sc = CType(DaList(tbname).SelectCommand, SqlCommand)
 
                     If Conn.State = ConnectionState.Closed Then
                         Conn.Open()
                     End If
                     If UseTransaction Then
-                        cmddel.Transaction = CTR
+                        Sc.Transaction = CTR
                     End If
                     Try
-                        o = cmddel.ExecuteScalar
+                        o = Sc.ExecuteScalar
                         If TypeOf o Is System.DBNull Then
                             returnstr = Nothing
                         Else
@@ -768,7 +768,7 @@ Public Class Mydata
                     Catch ex As System.Exception
                         Throw ex
                     End Try
-                    cmddel = Nothing
+                    Sc = Nothing
                     Return returnstr
                 Catch Sx As SqlException
                     Throw Sx
@@ -900,7 +900,7 @@ Public Class Mydata
     ''' </summary>
     Public Function GetDbDate() As Date
         Dim Sc As SqlCommand
-        Dim asc As AsaCommand
+        Dim xCmd As AsaCommand
         Dim sqlstr As String = "select CURRENT_TIMESTAMP"
         Dim ldt As Date
         Select Case _adoCon
@@ -918,11 +918,11 @@ Public Class Mydata
                 End Try
             Case Enm_Db.Sybase
                 Try
-                    asc = New AsaCommand(sqlstr, Connsy)
+                    xCmd = New AsaCommand(sqlstr, Connsy)
                     If Connsy.State = ConnectionState.Closed Then
                         Connsy.Open()
                     End If
-                    ldt = CDate(asc.ExecuteScalar)
+                    ldt = CDate(xCmd.ExecuteScalar)
                 Catch ex As AsaException
                     Throw ex
                 Finally
@@ -1009,7 +1009,7 @@ Public Class Mydata
         End Select
     End Function
 
-    Private Sub _orm_m_OnInsertData(ByVal sender As Object, ByVal e As OrmEventArgs) Handles _orm.m_OnRowUpdated
+    Private Sub _orm_m_OnRowUpdated(ByVal sender As Object, ByVal e As OrmEventArgs) Handles _orm.m_OnRowUpdated
         RaiseEvent m_OnRowUpdated(sender, e)
     End Sub
 

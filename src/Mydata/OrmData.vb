@@ -276,7 +276,7 @@ Namespace Mydata
                 Case Enm_Db.SqlServer
                     Dim temcon As IDbConnection
                     Dim temtr As IDbTransaction
-                    Dim e As SqlCommandBuilder
+                    Dim cb As SqlCommandBuilder
                     Try
 
                         If UpdateSql Is Nothing OrElse UpdateSql.Trim.Equals(String.Empty) Then
@@ -303,7 +303,7 @@ Namespace Mydata
                         ' text, which must return key columns. Generated commands take their
                         ' transaction from the select command, which ties the writes to the
                         ' caller's transaction.
-                        e = New SqlCommandBuilder(da)
+                        cb = New SqlCommandBuilder(da)
                         If Not Transaction Is Nothing Then
                             da.SelectCommand.Transaction = CType(Transaction.Transaction, SqlTransaction)
                         End If
@@ -334,7 +334,7 @@ Namespace Mydata
                             Adapter.SelectCommand.Connection = temcon
                             Adapter.SelectCommand.Transaction = temtr
                         End If
-                        If Not e Is Nothing Then e.Dispose()
+                        If Not cb Is Nothing Then cb.Dispose()
                         ' Setting da to Nothing detaches the handler. Row events fire only during
                         ' an Update call.
                         da = Nothing
@@ -343,7 +343,7 @@ Namespace Mydata
                 Case Enm_Db.Sybase
                     Dim temcon As IDbConnection
                     Dim temtr As IDbTransaction
-                    Dim e As AsaCommandBuilder
+                    Dim cbsy As AsaCommandBuilder
                     Try
 
                         If UpdateSql Is Nothing OrElse UpdateSql.Trim.Equals(String.Empty) Then
@@ -361,7 +361,7 @@ Namespace Mydata
                             ' events.
                             dasy = New AsaDataAdapter(UpdateSql, CType(If(Transaction Is Nothing, IConnection, Transaction.Connnection), AsaConnection))
                         End If
-                        e = New AsaCommandBuilder(dasy)
+                        cbsy = New AsaCommandBuilder(dasy)
                         If Not Transaction Is Nothing Then
                             dasy.SelectCommand.Transaction = CType(Transaction.Transaction, AsaTransaction)
                         End If
@@ -388,7 +388,7 @@ Namespace Mydata
                             Adapter.SelectCommand.Connection = temcon
                             Adapter.SelectCommand.Transaction = temtr
                         End If
-                        If Not e Is Nothing Then e.Dispose()
+                        If Not cbsy Is Nothing Then cbsy.Dispose()
                         dasy = Nothing
                         _OT = Nothing
                     End Try
