@@ -46,7 +46,7 @@ Namespace Mydata
             End Get
         End Property
         ''' <summary>
-        ''' ถ้าตั้งค่าเป็น Nothing หมายถึง Tran นั้นยุติแล้ว ดูจาก acenapter.SelectCommand.Transaction.Connection
+        ''' ถ้าตั้งค่าเป็น Nothing หมายถึง Tran นั้นยุติแล้ว ดูจาก adapter.SelectCommand.Transaction.Connection
         ''' เพราะ บางทีอาจจะไม่เป็น Nothing
         ''' </summary>
         ''' <value></value>
@@ -61,7 +61,7 @@ Namespace Mydata
 
         ''' <summary>
         ''' ถ้าตั้งค่า Nothing หมายถึง ประกาศให้ Connection ว่าง ให้ ORM สามารถ เชือมต่อ Connection ที่ตัวเอง เก็บไว้
-        ''' ได้ แล้ว อ่านค่าจาก adapater.selectcommand.connection ใหม่
+        ''' ได้ แล้ว อ่านค่าจาก adapter.selectcommand.connection ใหม่
         ''' </summary>
         ''' <value></value>
         ''' <returns></returns>
