@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs C1 to C14 as a caller's Windows Forms program runs them.
+''' Common and My as a caller's Windows Forms program runs them.
 ''' </summary>
 Public Class CommonTests
     Private Shared Function EnabledItems(ByVal ts As ToolStrip) As Integer()
@@ -7,7 +7,7 @@ Public Class CommonTests
     End Function
 
     <Fact>
-    Public Sub C1_ToolsBarADE_sets_the_items_of_each_mode()
+    Public Sub ToolsBarADE_sets_the_items_of_each_mode()
         Dim ts As New ToolStrip
         For i As Integer = 0 To 13
             ts.Items.Add(New ToolStripButton("b" & i))
@@ -31,7 +31,7 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C2_currency_binding_parses_and_formats()
+    Public Sub Currency_binding_parses_and_formats()
         Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Try
@@ -63,7 +63,7 @@ Public Class CommonTests
     End Function
 
     <Fact>
-    Public Sub C3_numeric_text_box_lets_only_its_keys_through()
+    Public Sub Numeric_text_box_lets_only_its_keys_through()
         Dim tb As New TextBox
         For Each c As Char In "0123456789" & ChrW(8) & ChrW(13)
             Assert.True(Passes(tb, c))
@@ -82,7 +82,7 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C4_navigation_moves_and_finds()
+    Public Sub Navigation_moves_and_finds()
         Dim ds As New DataSet
         Dim t As DataTable = ds.Tables.Add("emp")
         t.Columns.Add("P_ID", GetType(Long)).AutoIncrement = True
@@ -123,7 +123,7 @@ Public Class CommonTests
     End Class
 
     <Fact>
-    Public Sub C5_layouts_are_saved_loaded_switched_off_and_cleared()
+    Public Sub Layouts_are_saved_loaded_switched_off_and_cleared()
         Dim folder As String = IO.Path.Combine(Application.StartupPath, "Layout")
         Janus.SaveLayout(New Grid With {.Layout = "columns: a b"}, "g.xml")
         Dim g As New Grid With {.Layout = "default"}
@@ -160,7 +160,7 @@ Public Class CommonTests
     End Class
 
     <Fact>
-    Public Sub C6_combo_lookups()
+    Public Sub Combo_lookups()
         Dim ds As New DataSet
         Dim t As DataTable = ds.Tables.Add("emp")
         t.Columns.Add("id", GetType(Integer))
@@ -182,7 +182,7 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C7_value_helpers()
+    Public Sub Value_helpers()
         Assert.Equal(1234.57D, MyVb.Round(1234.567, 2))
         Assert.Equal(1235D, MyVb.Round(1234.567))
         Assert.ThrowsAny(Of Exception)(Function() MyVb.Round(1.5, 5))
@@ -193,7 +193,7 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C7_IsValue_compares_each_condition()
+    Public Sub IsValue_compares_each_condition()
         Assert.True(MyVb.IsValue(5, Enm_Condition._เท่ากับ, 5))
         Assert.True(MyVb.IsValue("6", Enm_Condition._มากกว่า, 5))
         Assert.False(MyVb.IsValue(5, Enm_Condition._มากกว่าเท่ากับ, 6))
@@ -211,7 +211,7 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C7_IsChanges_follows_the_table()
+    Public Sub IsChanges_follows_the_table()
         Dim ds As New DataSet
         ds.Tables.Add("emp").Columns.Add("name")
         ds.Tables("emp").Rows.Add("ann")
@@ -222,7 +222,7 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C8_Asc_and_Chr_round_trip_ascii_and_the_code_page()
+    Public Sub Asc_and_Chr_round_trip_ascii_and_the_code_page()
         For i As Integer = 32 To 126
             Assert.Equal(i, MyVb.Asc(MyVb.Chr(i)))
             Assert.Equal(i, MyVb.Asc(CStr(MyVb.Chr(i))))
@@ -234,12 +234,12 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C9_PriorProcess_is_Nothing_for_one_copy()
+    Public Sub PriorProcess_is_Nothing_for_one_copy()
         Assert.Null(MyVb.PriorProcess())
     End Sub
 
     <Fact>
-    Public Sub C10_temp_folder_is_emptied_once_and_names_are_free()
+    Public Sub Temp_folder_is_emptied_once_and_names_are_free()
         GetType(Path).GetField("_TempPath", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
         Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "TempTS")
         IO.Directory.CreateDirectory(folder)
@@ -257,7 +257,7 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C11_registry_settings_are_stored_encoded()
+    Public Sub Registry_settings_are_stored_encoded()
         Dim keyPath As String = "SOFTWARE\TigerTests\" & Guid.NewGuid().ToString("N")
         Dim values As New SortedList From {{"Server", "  db1 "}, {"User", "sa"}}
         Assert.True(Registy.SetRegisty(values, keyPath))
@@ -276,7 +276,7 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C12_labels_and_messages_in_each_language()
+    Public Sub Labels_and_messages_in_each_language()
         Assert.Equal("เพิ่ม", New Stc_Status(Enm_Language.Thai).เพิ่ม)
         Assert.Equal("Add", New Stc_Status(Enm_Language.English).เพิ่ม)
         Assert.Equal("ไม่สามารถเปิดไฟล์ได้", New Stc_Msg(Enm_Language.Thai).ไม่สามารถเปิดไฟล์ได้)
@@ -285,7 +285,7 @@ Public Class CommonTests
     End Sub
 
     <Fact>
-    Public Sub C13_Login_text()
+    Public Sub Login_text()
         Dim l As New Tiger.My.Login With {.CompanyID = 5, .Language = Enm_Language.English, .UserName = "u", .Password = "p"}
         Assert.Equal("บริษัท : 5 ภาษา : English", l.ToString())
     End Sub
@@ -295,7 +295,7 @@ Public Class CommonTests
     ''' thread; the test closes that box itself.
     ''' </summary>
     <Fact>
-    Public Sub C14_OpenPic_writes_the_picture_before_starting_the_viewer()
+    Public Sub OpenPic_writes_the_picture_before_starting_the_viewer()
         Dim bytes As Byte() = Enumerable.Range(0, 300).Select(Function(i) CByte(i Mod 256)).ToArray()
         Dim before As String() = IO.Directory.GetFiles(Path.GetTempPath())
         Call New Tiger.My.Picture(Enm_Language.English).OpenPic(bytes, "png")

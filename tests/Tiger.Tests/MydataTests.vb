@@ -1,11 +1,11 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Jobs D1 to D12 through Mydata as a caller uses it, on each kind of database.
+''' Mydata as a caller uses it, on each kind of database.
 ''' </summary>
 Public Class MydataTests
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D1_constructors_take_the_defaults_and_connect(ByVal kind As Enm_Db)
+    Public Sub Constructors_take_the_defaults_and_connect(ByVal kind As Enm_Db)
         Dim cs As String = Db.ConnectionString(kind)
         Mydata.M_DefaultAdocon = kind
         Mydata.M_DefaultConnectionString = cs
@@ -20,7 +20,7 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D2_GetDataset_numbers_rows_in_P_ID(ByVal kind As Enm_Db)
+    Public Sub GetDataset_numbers_rows_in_P_ID(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
         m.CreateAdapter("select id, name from emp order by id", "Emp")
@@ -34,14 +34,14 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D3_GetDataset_by_sql_keeps_no_adapter(ByVal kind As Enm_Db)
+    Public Sub GetDataset_by_sql_keeps_no_adapter(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Assert.Equal("ann,bob,cid", Db.Names(m))
         Assert.False(m.ContainsKey("check"))
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D4_GetSchema_gives_key_and_types_without_rows(ByVal kind As Enm_Db)
+    Public Sub GetSchema_gives_key_and_types_without_rows(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
         Dim t As DataTable = m.GetSchema(ds, "emp", "select id, name from emp").Tables("emp")
@@ -51,7 +51,7 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D5_parameters_select_then_change(ByVal kind As Enm_Db)
+    Public Sub Parameters_select_then_change(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Assert.Equal("select * from emp where id > @p1 and name <> @p2", m.sqlStrFormat("select * from emp where id > ? and name <> ?"))
         Assert.Equal("select * from emp where id = @p2 or id = @p10 or id = @p11", m.sqlStrFormat("select * from emp where id = @p2 or id = @p10 or id = ?"))
@@ -67,7 +67,7 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D6_Update_writes_identities_back_then_updates_and_deletes(ByVal kind As Enm_Db)
+    Public Sub Update_writes_identities_back_then_updates_and_deletes(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
         m.GetDataset(ds, "emp", False, "select id, name from emp")
@@ -86,7 +86,7 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D7_rollback_drops_and_commit_keeps(ByVal kind As Enm_Db)
+    Public Sub Rollback_drops_and_commit_keeps(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
         m.GetDataset(ds, "emp", False, "select id, name from emp")
@@ -106,7 +106,7 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D8_statements_and_one_value(ByVal kind As Enm_Db)
+    Public Sub Statements_and_one_value(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Assert.Equal(1, m.ExecuteNonQuery("update emp set name = 'al' where id = 1"))
         m.CreateAdapter("delete from emp where id = 3", "drop3")
@@ -119,19 +119,19 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D9_GetSelectNoPic_leaves_the_picture_out(ByVal kind As Enm_Db)
+    Public Sub GetSelectNoPic_leaves_the_picture_out(ByVal kind As Enm_Db)
         Assert.Equal("emp.id,emp.name", Db.WithEmp(kind).GetSelectNoPic("emp"))
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D10_GetDbDate_reads_the_server_clock(ByVal kind As Enm_Db)
+    Public Sub GetDbDate_reads_the_server_clock(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Assert.InRange(m.GetDbDate(), Now.AddDays(-1), Now.AddDays(1))
         Assert.Equal(ConnectionState.Closed, m.State)
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D11_AddRow_and_CopyRow(ByVal kind As Enm_Db)
+    Public Sub AddRow_and_CopyRow(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
         m.GetDataset(ds, "emp", False, "select id, name from emp order by id")
@@ -146,7 +146,7 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D12_OrmData_fills_and_saves_with_and_without_a_transaction(ByVal kind As Enm_Db)
+    Public Sub OrmData_fills_and_saves_with_and_without_a_transaction(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
         m.Dataset = ds
@@ -202,7 +202,7 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D5_D6_D12_each_type_of_value_goes_in_and_comes_back(ByVal kind As Enm_Db)
+    Public Sub Each_type_of_value_goes_in_and_comes_back(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         m.ExecuteNonQuery("create table kinds (id integer primary key autoincrement, d datetime, n decimal(10,2), b bit, f float, t text, pic image)")
         Dim ds As New DataSet
@@ -237,7 +237,7 @@ Public Class MydataTests
     End Sub
 
     <Theory, InlineData(Enm_Db.Sybase), InlineData(Enm_Db.SqlServer)>
-    Public Sub D12_OrmData_saves_through_other_sql_and_needs_an_open_transaction(ByVal kind As Enm_Db)
+    Public Sub OrmData_saves_through_other_sql_and_needs_an_open_transaction(ByVal kind As Enm_Db)
         Dim m As Mydata = Db.WithEmp(kind)
         Dim ds As New DataSet
         m.Dataset = ds
