@@ -67,7 +67,7 @@ Namespace Common
             Dim reg As RegistryKey
             Try
                 reg = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(regPath)
-                If reg Is Nothing Then Throw New Exception            '*** แก้ เพื่อให้โยน Error
+                If reg Is Nothing Then Throw New Exception            ' เพื่อให้โยน Error
 
 
             Catch ex As Exception
@@ -77,7 +77,7 @@ Namespace Common
                 Dim pn As String
                 With regValue
                     For Each pn In .Keys
-                        Try             '*** แก้ เพื่อให้จะได้บันทึกได้บางตัว
+                        Try             ' เพื่อให้จะได้บันทึกได้บางตัว
                             reg.SetValue(pn, _Encode(CStr(.Item(pn))))
                         Catch ex As Exception
                         End Try
@@ -108,7 +108,7 @@ Namespace Common
             Dim reg As RegistryKey
             Try
                 reg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(regPath)
-                If reg Is Nothing Then Throw New Exception            '*** แก้ เพื่อให้โยน Error
+                If reg Is Nothing Then Throw New Exception            ' เพื่อให้โยน Error
 
                 Dim sll As New SortedList
                 Dim key As String, value As String
